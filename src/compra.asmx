@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="compra.asmx.vb" Class="BraveRel.compra" %>
