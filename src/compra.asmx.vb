@@ -28,6 +28,7 @@ Public Class compra
         Dim ruta As String
         Dim resp_xml As XmlDocument = New XmlDocument
         Dim dir_xml_g As String
+        Dim sec_xml_l As String = Guid.NewGuid().ToString("N") & ".xml"
 
         Dim rs As OdbcDataReader
 
@@ -90,9 +91,10 @@ Public Class compra
                     Me.bar_int_l = rs2.GetValue(0)
                 End While
                 Me.elite = Me.bar_int_l
+            Else
+                Me.elite = 0
             End If
 
-            Me.elite = 0
             cm2 = New OdbcCommand("select  count(*)" & _
                    " from datfac" & _
                    " where  fecfac  >= '" + fecha_funcion.ToString + "'" & _
@@ -168,7 +170,7 @@ Public Class compra
                 End If
 
                 cm2.Parameters.Add("@hymext", OdbcType.Int, 4)
-                cm2.Parameters("@hymext").Value = CInt(hora)
+                cm2.Parameters("@hymext").Value = CInt(hm)
 
                 cm2.Parameters.Add("@swxext", OdbcType.VarChar, 1)
                 cm2.Parameters("@swxext").Value = "" 'boleteria
@@ -221,7 +223,7 @@ Public Class compra
 
             End If
 
-            dir_xml_g = ConfigurationManager.AppSettings("Dir_xml_g")
+            dir_xml_g = IO.Path.ChangeExtension(ConfigurationManager.AppSettings("Dir_xml_g"), sec_xml_l)
             Dim objUTF As New UTF8Encoding()
 
             Dim Gg As XmlTextWriter = New XmlTextWriter(dir_xml_g, objUTF)
@@ -256,9 +258,10 @@ Public Class compra
 
         oCn3.Close()
 
-        Dim loa_fil_l As String = ConfigurationManager.AppSettings("Loa_Fil_g")
+        Dim loa_fil_l As String = IO.Path.ChangeExtension(ConfigurationManager.AppSettings("Loa_Fil_g"), sec_xml_l)
 
         resp_xml.Load(loa_fil_l)
+        IO.File.Delete(loa_fil_l)
         Return resp_xml
     End Function
 

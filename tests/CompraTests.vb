@@ -3,12 +3,16 @@ Public Class CompraTests
 
     Private Shared ReadOnly Cliente As New HttpClient()
 
-    Private Shared Function Comprar(secuencia As Integer, tieneTarjeta As String, correo As String) As String
+    Private Shared Function Enviar(teatro As String, secuencia As Integer, tieneTarjeta As String, correo As String) As HttpResponseMessage
         Dim campos As New Dictionary(Of String, String) From {
-            {"teatro", "1"}, {"secuencia", secuencia.ToString()}, {"can_entradas", "2"}, {"tarifa", "5"},
+            {"teatro", teatro}, {"secuencia", secuencia.ToString()}, {"can_entradas", "2"}, {"tarifa", "5"},
             {"tiene_tarjeta", tieneTarjeta}, {"correo", correo}, {"autorizacion_visa", "A1"},
             {"referencia", "1"}, {"sec_papaya", "1"}, {"monedapago", "USD"}, {"fecha_funcion", ""}, {"total_compra", "10"}}
-        Dim respuesta = Cliente.PostAsync("http://127.0.0.1:8080/compra.asmx/comint", New FormUrlEncodedContent(campos)).Result
+        Return Cliente.PostAsync("http://127.0.0.1:8080/compra.asmx/comint", New FormUrlEncodedContent(campos)).Result
+    End Function
+
+    Private Shared Function Comprar(secuencia As Integer, tieneTarjeta As String, correo As String) As String
+        Dim respuesta = Enviar("1", secuencia, tieneTarjeta, correo)
         Dim texto = respuesta.Content.ReadAsStringAsync().Result
         Assert.True(respuesta.IsSuccessStatusCode, texto)
         Return XDocument.Parse(texto).Root.Element("Respuesta").Value
@@ -31,8 +35,21 @@ Public Class CompraTests
     End Sub
 
     <Fact>
-    Public Sub CompraConTarjetaEliteEsExitosa()
-        Assert.Equal("Exitosa", Comprar(NuevaSecuencia(), "S", "elite@example.com"))
+    Public Sub TeatroDesconocidoNoRecibeOtraRespuesta()
+        Comprar(NuevaSecuencia(), "N", "")
+        Assert.False(Enviar("999", NuevaSecuencia(), "N", "").IsSuccessStatusCode)
+    End Sub
+
+    <Fact>
+    Public Sub CompraConTarjetaEliteQuedaEnLaFactura()
+        Dim secuencia = NuevaSecuencia()
+        Assert.Equal("Exitosa", Comprar(secuencia, "S", "elite@example.com"))
+        Using conexion As New OdbcConnection("DSN=TEATRO1;UID=score;PWD=<password>;")
+            conexion.Open()
+            Dim consulta As New OdbcCommand("SELECT elifac FROM datfac WHERE secfac = ?", conexion)
+            consulta.Parameters.AddWithValue("@secfac", secuencia)
+            Assert.Equal(1234, CInt(consulta.ExecuteScalar()))
+        End Using
     End Sub
 
 End Class
