@@ -131,7 +131,7 @@ Public Class compra
                 cm2.Parameters("@sysext").Value = fecha
 
                 cm2.Parameters.Add("@totext", OdbcType.Double, 14)
-                cm2.Parameters("@totext").Precision() = 4
+                cm2.Parameters("@totext").Precision = 4
                 cm2.Parameters("@totext").Value = total_compra
 
                 cm2.Parameters.Add("@basext", OdbcType.Double, 14)
@@ -194,7 +194,7 @@ Public Class compra
                 cm2.Parameters("@usuext").Value = 2020
 
                 cm2.Parameters.Add("@errext", OdbcType.VarChar, 50)
-                cm2.Parameters("@errext").Direction() = ParameterDirection.Output
+                cm2.Parameters("@errext").Direction = ParameterDirection.Output
                 Dim rsx21 As OdbcDataReader
 
                 rsx21 = cm2.ExecuteReader()
