@@ -48,7 +48,7 @@ Public Class compra
             Me.des_tea_l = rs.GetValue(0)
             Me.alf_tea_l = rs.GetValue(1)
 
-            Dim ruta2 As String = "DSN=" + des_tea_l.ToString.Trim.ToUpper + ";PASSWORD=<password>;SRVR=" + des_tea_l.ToString.Trim.ToUpper + ";DB=" + alf_tea_l.ToString.Trim + ";UID=score;"
+            Dim ruta2 As String = "DSN=" + des_tea_l.Trim.ToUpper + ";PASSWORD=<password>;SRVR=" + des_tea_l.Trim.ToUpper + ";DB=" + alf_tea_l.Trim + ";UID=score;"
             Dim oCn2 As OdbcConnection = New OdbcConnection
 
             oCn2 = New OdbcConnection(ruta2)
@@ -74,7 +74,7 @@ Public Class compra
             If fecha_factura = "10" Then fecha_factura = "oct "
             If fecha_factura = "11" Then fecha_factura = "nov "
             If fecha_factura = "12" Then fecha_factura = "dec "
-            fecha_funcion = fecha_factura & "" & fecha_funcion.Substring(6, 2) & " " & fecha_funcion.Substring(0, 4)
+            fecha_funcion = fecha_factura & fecha_funcion.Substring(6, 2) & " " & fecha_funcion.Substring(0, 4)
 
             If tiene_tarjeta = "S" Then
                 cm2 = New OdbcCommand("SELECT isnull(datclf.barclf,0)" & _
@@ -97,7 +97,7 @@ Public Class compra
 
             cm2 = New OdbcCommand("select  count(*)" & _
                    " from datfac" & _
-                   " where  fecfac  >= '" + fecha_funcion.ToString + "'" & _
+                   " where  fecfac  >= '" + fecha_funcion + "'" & _
                    " and  punfac = 77" & _
                    " and secfac =" + secuencia.ToString)
             cm2.Connection = oCn2
@@ -105,7 +105,7 @@ Public Class compra
 
             rs1 = cm2.ExecuteReader()
             While rs1.Read
-                Me.con_int_l = rs1.GetValue(0).ToString
+                Me.con_int_l = rs1.GetValue(0)
             End While
 
             If Me.con_int_l >= 1 Then
@@ -204,7 +204,7 @@ Public Class compra
                 Me.con_in1_l = 0
                 cm2 = New OdbcCommand("select  count(*)" & _
                        " from datfac" & _
-                       " where  fecfac  >= '" + fecha_funcion.ToString + "'" & _
+                       " where  fecfac  >= '" + fecha_funcion + "'" & _
                        " and  punfac = 77" & _
                        " and secfac =" + secuencia.ToString)
                 cm2.Connection = oCn2
@@ -212,7 +212,7 @@ Public Class compra
 
                 rs11 = cm2.ExecuteReader()
                 While rs11.Read
-                    Me.con_in1_l = rs11.GetValue(0).ToString
+                    Me.con_in1_l = rs11.GetValue(0)
                 End While
 
                 If Me.con_in1_l >= 1 Then
