@@ -226,9 +226,9 @@ Public Class compra
             dir_xml_g = IO.Path.ChangeExtension(ConfigurationManager.AppSettings("Dir_xml_g"), sec_xml_l)
             Dim objUTF As New UTF8Encoding()
 
-            Dim Gg As XmlTextWriter = New XmlTextWriter(dir_xml_g, objUTF)
+            Dim escritor As XmlTextWriter = New XmlTextWriter(dir_xml_g, objUTF)
 
-            With Gg
+            With escritor
                 Try
                     .WriteStartDocument()
                     .WriteStartElement("TRANSACCION_COMPRA")
